@@ -246,7 +246,7 @@ namespace TransferTessere
             oTimerMsg.Start();
         }
 
-        public static void SendMail(object message, Exception exception, EnumTypeLog TypeLog, string LogFile)
+        public static void SendMail(object message, Exception exception, EnumTypeLog TypeLog, string LogFile = "")
         {
             try
             {

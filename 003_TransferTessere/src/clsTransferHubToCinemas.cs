@@ -65,7 +65,7 @@ namespace TransferTessere
                     try
                     {
                         string cSql = "select SYSDATE as DATA_SISTEMA from dual";
-                        Priradex.Data.IRecordSet oRs = Connection.ExecuteQuery(cSql);
+                        Priradex.Data.IRecordSet oRs = (Priradex.Data.IRecordSet)Connection.ExecuteQuery(cSql);
                         lRet = !oRs.EOF && !oRs.Fields("DATA_SISTEMA").IsNull;
                         if (!lRet)
                         {
@@ -241,7 +241,7 @@ namespace TransferTessere
                         // order by IDCINEMA, together with the SortedList keyed by id, fixes the
                         // order in which cinemas are queued.
                         string cSql = "select * from ELENCO_CINEMA where ENABLED = 1 and IDCINEMA <> 0 order by IDCINEMA";
-                        Priradex.Data.IRecordSet oRs = ConnectionHUB.ExecuteQuery(cSql);
+                        Priradex.Data.IRecordSet oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                         while (!oRs.EOF)
                         {
                             // A repeated IDCINEMA in the result is skipped, so each cinema gets
@@ -570,7 +570,7 @@ namespace TransferTessere
             try
             {
                 string cSql = "select table_name from user_tables where table_name = 'RRS_TEX_NOT_EXPORTED'";
-                Priradex.Data.IRecordSet oRs = ConnectionHUB.ExecuteQuery(cSql);
+                Priradex.Data.IRecordSet oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                 if(oRs.EOF)
                 {
                     oRs.Close();
@@ -580,7 +580,7 @@ namespace TransferTessere
                     cSql = "create table RRS_TEX_NOT_EXPORTED as select * from RRS_TESSERE where ID_ORDINE_OPERAZIONE_HO = -1";
                     ConnectionHUB.ExecuteNonQuery(cSql,true);
                     cSql = "select table_name from user_tables where table_name = 'RRS_TEX_NOT_EXPORTED'";
-                    oRs = ConnectionHUB.ExecuteQuery(cSql);
+                    oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                     lRet = (!oRs.EOF);
                     oRs.Close();
                     if (lRet)
@@ -597,7 +597,7 @@ namespace TransferTessere
                 if(lRet)
                 {
                     cSql = "select index_name from user_indexes where index_name = 'IDX_RRS_TEX_NO_EXPORT1'";
-                    oRs = ConnectionHUB.ExecuteQuery(cSql);
+                    oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                     bool lCreateIndex = oRs.EOF;
                     oRs.Close();
                     if(lCreateIndex)
@@ -621,7 +621,7 @@ namespace TransferTessere
             try
             {
                 string cSql = "select table_name from user_tables where table_name = 'RRS_SMART_TEX_NOT_EXPORTED'";
-                Priradex.Data.IRecordSet oRs = ConnectionHUB.ExecuteQuery(cSql);
+                Priradex.Data.IRecordSet oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                 if (oRs.EOF)
                 {
                     oRs.Close();
@@ -630,7 +630,7 @@ namespace TransferTessere
                     cSql = "create table RRS_SMART_TEX_NOT_EXPORTED as select * from RRS_SMART_TESSERE where ID_ORDINE_OPERAZIONE_HO = -1";
                     ConnectionHUB.ExecuteNonQuery(cSql, true);
                     cSql = "select table_name from user_tables where table_name = 'RRS_SMART_TEX_NOT_EXPORTED'";
-                    oRs = ConnectionHUB.ExecuteQuery(cSql);
+                    oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                     lRet = (!oRs.EOF);
                     oRs.Close();
                     if (lRet)
@@ -647,7 +647,7 @@ namespace TransferTessere
                 if (lRet)
                 {
                     cSql = "select index_name from user_indexes where index_name = 'IDX_RRS_SMART_TEX_NO_EXPORT1'";
-                    oRs = ConnectionHUB.ExecuteQuery(cSql);
+                    oRs = (Priradex.Data.IRecordSet)ConnectionHUB.ExecuteQuery(cSql);
                     bool lCreateIndex = oRs.EOF;
                     oRs.Close();
                     if (lCreateIndex)
