@@ -6,7 +6,6 @@ create or replace view public.dual as select cast('X' as varchar(1)) as dummy;
 create or replace function public.nvl(anycompatible, anycompatible) returns anycompatible
   language sql immutable as $$ select coalesce($1, $2) $$;
 
-
 create or replace function public.decode(anyelement, anyelement, anycompatible, anycompatible) returns anycompatible
   language sql immutable as $$ select case when $1 = $2 or ($1 is null and $2 is null) then $3 else $4 end $$;
 
