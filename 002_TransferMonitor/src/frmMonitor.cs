@@ -526,7 +526,7 @@ namespace TransferMonitor
                             }
                             catch
                             {
-                                MovimentiTot = 0;
+                                MovimentiTot = MovimentiAdd;
                             }
 
                             row.Cells[4].Value = MovimentiTot.ToString();
