@@ -290,7 +290,7 @@ namespace TransferTessere
                         emailClient = new System.Net.Mail.SmtpClient(MailSmtp);
                     }
 
-                    emailClient.UseDefaultCredentials = true;
+                    emailClient.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials;
                     // The send is asynchronous, so delivery failures are not caught by this
                     // method's catch; only errors while building the message are.
                     emailClient.SendAsync(emailMessage, new object());
