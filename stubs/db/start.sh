@@ -1,12 +1,13 @@
 #!/usr/bin/env bash
 # Part of the Oracle stand-in: starts the PostgreSQL server behind stubs/OracleClient, as user
-# postgres, with its data in .pgdata at the project's root, on 127.0.0.1 at the port that
+# postgres, with its data in a folder of its own (/var/lib/postgresql/cinema-transfer, which user
+# postgres can reach wherever the project lies), on 127.0.0.1 at the port that
 # config/tnsnames.ora names. Creates role cinema (password cinema) and one database per
 # SERVICE_NAME, each loaded with stubs/db/oracle.sql and db/schema.sql. A second run does no harm.
 set -euo pipefail
 root=$(cd "$(dirname "$0")/../.." && pwd)
 bin=/usr/lib/postgresql/15/bin
-data="$root/.pgdata"
+data=/var/lib/postgresql/cinema-transfer
 tns="$root/config/tnsnames.ora"
 port=$(grep -oiE 'PORT *= *[0-9]+' "$tns" | head -1 | grep -oE '[0-9]+')
 as_pg() { su postgres -s /bin/bash -c "$*"; }
