@@ -37,12 +37,6 @@ namespace TransferTessere.Tests
             }
         }
 
-        static string Read(string file)
-        {
-            if (!File.Exists(file)) return "";
-            using (var reader = new StreamReader(new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))) return reader.ReadToEnd();
-        }
-
         [Fact]
         public void WarningsAndErrorsAreMailedToEachRecipientAndInfoIsNot()
         {
@@ -94,7 +88,7 @@ namespace TransferTessere.Tests
             string text = "riga " + Guid.NewGuid();
             clsLogger.Info(text);
             string log = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TransferTessere.log");
-            Assert.True(Db.WaitFor(() => Read(log).Contains(text), 10));
+            Assert.True(Db.WaitFor(() => ServiceHost.Read(log).Contains(text), 10));
         }
 
         [Fact]

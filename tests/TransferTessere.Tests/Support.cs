@@ -87,12 +87,14 @@ namespace TransferTessere.Tests
 
         public string Log
         {
-            get
-            {
-                string file = Path.Combine(Folder, "TransferTessere.log");
-                if (!File.Exists(file)) return "";
-                using (var reader = new StreamReader(new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))) return reader.ReadToEnd();
-            }
+            get { return Read(Path.Combine(Folder, "TransferTessere.log")); }
+        }
+
+        /// <summary>A log's text, read while its writer keeps it open; "" when there is none.</summary>
+        public static string Read(string file)
+        {
+            if (!File.Exists(file)) return "";
+            using (var reader = new StreamReader(new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))) return reader.ReadToEnd();
         }
 
         public static bool Alive(int pid)
