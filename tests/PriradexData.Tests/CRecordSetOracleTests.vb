@@ -47,13 +47,16 @@ Public Class CRecordSetOracleTests
     End Sub
 
     <Fact>
-    Public Sub FieldsByNameReadTheCurrentRowAndIsNullSeesDBNull()
+    Public Sub FieldsByNameAndByNumberReadTheCurrentRowAndIsNullSeesDBNull()
         Dim oRS As IRecordSet = RecordSet(7, DBNull.Value)
         oRS.MoveFirst()
         Assert.Equal(7, oRS.Fields("idtex").Value)
         Assert.False(oRS.Fields("IDTEX").IsNull)
+        Assert.Equal(7, oRS.Fields(0).Value)
+        Assert.False(oRS.Fields(0).IsNull)
         oRS.MoveNext()
         Assert.True(oRS.Fields("idtex").IsNull)
+        Assert.True(oRS.Fields(0).IsNull)
     End Sub
 
 End Class

@@ -56,7 +56,7 @@ Namespace oracle
         Dim oDataRow As DataRow
         ' When EOF is True the pointer equals Rows.Count, and this index throws.
         oDataRow = Rows(CInt(RecordPointer))
-        Return DirectCast(oDataRow.Item(FieldNumber), IFieldParameter)
+        Return New CFieldParameterOracle With {.Value = oDataRow.Item(FieldNumber)}
     End Function
     <System.Diagnostics.DebuggerStepThrough()> Public Function Fields(ByVal FieldName As String) As IFieldParameter Implements IRecordSet.Fields
         Dim oDataRow As DataRow
