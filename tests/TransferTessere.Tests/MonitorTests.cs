@@ -27,14 +27,7 @@ namespace TransferTessere.Tests
 
         static bool Pump(Func<bool> condition, int seconds = 30)
         {
-            DateTime end = DateTime.Now.AddSeconds(seconds);
-            while (!condition())
-            {
-                if (DateTime.Now > end) return false;
-                Application.DoEvents();
-                System.Threading.Thread.Sleep(20);
-            }
-            return true;
+            return Db.WaitFor(() => { Application.DoEvents(); return condition(); }, seconds);
         }
 
         static T Control<T>(Form form, string name) where T : Control
@@ -124,9 +117,7 @@ namespace TransferTessere.Tests
             Assert.True(Pump(() => !ServiceHost.Alive(nFirstPid) && StartStop.Enabled && StartStop.Text == "Avvia Servizio", 60));
 
             StartStop.PerformClick();
-            string lockFile = Path.Combine(oService.Folder, oService.Name + ".lock");
-            Assert.True(Pump(() => int.TryParse(File.ReadAllText(lockFile).Trim(), out oService.Pid) && oService.Pid != nFirstPid &&
-                                   ServiceHost.Alive(oService.Pid) && StartStop.Enabled && StartStop.Text == "Arresta Servizio"));
+            Assert.True(Pump(() => oService.ReadPid() && oService.Pid != nFirstPid && StartStop.Enabled && StartStop.Text == "Arresta Servizio"));
         }
 
         [Fact]

@@ -109,8 +109,14 @@ namespace TransferTessere.Tests
             info.EnvironmentVariables["MONO_IOMAP"] = "all";
             for (int i = 0; i + 1 < environment.Length; i += 2) info.EnvironmentVariables[environment[i]] = environment[i + 1];
             Process.Start(info).WaitForExit();
+            Db.WaitFor(ReadPid, 20);
+        }
+
+        /// <summary>Takes Pid from mono-service's lock file; true when that process is alive.</summary>
+        public bool ReadPid()
+        {
             string lockFile = Path.Combine(Folder, Name + ".lock");
-            Db.WaitFor(() => File.Exists(lockFile) && int.TryParse(File.ReadAllText(lockFile).Trim(), out Pid) && Alive(Pid), 20);
+            return File.Exists(lockFile) && int.TryParse(File.ReadAllText(lockFile).Trim(), out Pid) && Alive(Pid);
         }
 
         /// <summary>SIGTERM, as the README says; true when the process has ended.</summary>
