@@ -107,7 +107,7 @@ Public Class CConnectionMDB
 
     ''' <summary>
     ''' Returns the provider's affected-row count. When Commit is True and a transaction is open,
-    ''' that transaction is committed right after this statement.
+    ''' that transaction is committed and dropped right after this statement, as EndTransaction does.
     ''' </summary>
     Public Overridable Overloads Function ExecuteNonQuery(ByVal SqlQuery As String, Optional ByVal Commit As Boolean = False) As Integer Implements IConnection.ExecuteNonQuery
         Dim oCmd As OleDbCommand
@@ -123,7 +123,7 @@ Public Class CConnectionMDB
                 If oTransaction Is Nothing Then
 
                 Else
-                    oTransaction.Commit()
+                    EndTransaction()
                 End If
                 oCmd.Dispose()
             End If
@@ -140,15 +140,15 @@ Public Class CConnectionMDB
         Dim nRecAff As Boolean = True
         Try
             If Commit = False Then
-                oCmd = New Object
-                oCmd.ExecuteNonQuery(SqlQuery)
+                oCmd = New OleDbCommand(SqlQuery, oConnection, oTransaction)
+                oCmd.ExecuteNonQuery()
             Else
-                oCmd = New Object
-                oCmd.ExecuteNonQuery(SqlQuery)
+                oCmd = New OleDbCommand(SqlQuery, oConnection, oTransaction)
+                oCmd.ExecuteNonQuery()
                 If oTransaction Is Nothing Then
                     nRecAff = Me.Commit()
                 Else
-                    oTransaction.Commit()
+                    EndTransaction()
                     nRecAff = True
                 End If
                 oCmd.Dispose()
@@ -199,6 +199,7 @@ Public Class CConnectionMDB
         If oTransaction Is Nothing Then
             Try
                 oTransaction = oConnection.BeginTransaction()
+                Return True
             Catch e As Exception
                 Throw New Exception(e.Message, e)
             End Try
@@ -216,6 +217,7 @@ Public Class CConnectionMDB
                 ' Clearing the field is what lets a later BeginTransaction start a new
                 ' transaction.
                 oTransaction = Nothing
+                Return True
             Catch e As Exception
                 Throw New Exception(e.Message, e)
             End Try
@@ -232,6 +234,7 @@ Public Class CConnectionMDB
                 ' If Rollback or Dispose raises, the field keeps the transaction, so it can still
                 ' be reached afterwards.
                 oTransaction = Nothing
+                Return True
             Catch e As Exception
                 Throw New Exception(e.Message, e)
             End Try
@@ -245,13 +248,14 @@ Public Class CConnectionMDB
         Try
             Dim oCmd As OleDbCommand = New OleDbCommand("commit", oConnection)
             oCmd.ExecuteNonQuery()
+            Return True
         Catch e As Exception
             Throw New Exception(e.Message, e)
         End Try
     End Function
 
     Public Function TransactionInProgress() As Boolean Implements IConnection.TransactionInProgress
-        Return False
+        Return Not oTransaction Is Nothing
     End Function
 
 
@@ -278,7 +282,9 @@ Public Class CConnectionMDB
     End Property
 
     Public Sub Dispose() Implements IConnection.Dispose
-
-
+        If Not oTransaction Is Nothing Then
+            oTransaction.Dispose()
+        End If
+        oConnection.Dispose()
     End Sub
 End Class

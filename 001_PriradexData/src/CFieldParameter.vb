@@ -1,21 +1,21 @@
 Public Class CFieldParameter
     Implements IFieldParameter
-    Private oParameter As New Object
+    Private oParameter As Object = System.DBNull.Value
 
     ''' <summary>
-    ''' Value and IsNull reach oParameter through late binding, because it is declared as Object.
+    ''' oParameter holds the value itself; IsNull tells whether it is DBNull.
     ''' </summary>
     Overridable Property Value() As Object Implements IFieldParameter.Value
         Get
-            Return CType(oParameter.Value, Object)
+            Return oParameter
         End Get
         Set(ByVal Value As Object)
-            oParameter.Value = Value
+            oParameter = Value
         End Set
     End Property
     Overridable Property IsNull() As Boolean Implements IFieldParameter.IsNull
         Get
-            Return oParameter.Value Is System.DBNull.Value
+            Return oParameter Is System.DBNull.Value
         End Get
         Set(ByVal Value As Boolean)
 

@@ -4,9 +4,9 @@ Public Class CFieldParameterMDB
     Implements IFieldParameter
 
     ''' <summary>
-    ''' Value is reached through late binding on this object, so member lookup happens at run time.
+    ''' Holds the value in an OleDbParameter, as the Oracle driver does in an OracleParameter.
     ''' </summary>
-    Private oParameter As Object = New Object
+    Private oParameter As OleDbParameter = New OleDbParameter
 
     Public Overridable Property Value() As Object Implements IFieldParameter.Value
         Get
@@ -19,7 +19,7 @@ Public Class CFieldParameterMDB
 
     Public Property IsNull() As Boolean Implements IFieldParameter.IsNull
         Get
-
+            Return oParameter.Value Is System.DBNull.Value
         End Get
         Set(ByVal Value As Boolean)
 

@@ -21,8 +21,10 @@ Public Class CRecordSet
     End Property
     Property RecordPointer() As Decimal Implements IRecordSet.RecordPointer
         Get
+            Return nRecordPointer
         End Get
         Set(ByVal Value As Decimal)
+            nRecordPointer = Value
         End Set
     End Property
     ReadOnly Property BOF() As Boolean Implements IRecordSet.BOF
@@ -58,7 +60,7 @@ Public Class CRecordSet
     Function Fields(ByVal FieldNumber As Integer) As IFieldParameter Implements IRecordSet.Fields
         Dim oDataRow As DataRow
         oDataRow = Tables(0).Rows(CInt(RecordPointer))
-        Return DirectCast(oDataRow.Item(FieldNumber), IFieldParameter)
+        Return New CFieldParameter With {.Value = oDataRow.Item(FieldNumber)}
     End Function
     Function Fields(ByVal FieldName As String) As IFieldParameter Implements IRecordSet.Fields
         Dim oDataRow As DataRow
@@ -98,7 +100,7 @@ Public Class CRecordSet
         End If
     End Function
     Public Overridable Function MovePrevius() As Boolean Implements IRecordSet.MovePrevius
-        If Not BOF Then
+        If Not BOF And HasRows Then
             RecordPointer -= 1
             Return True
         Else
@@ -108,6 +110,7 @@ Public Class CRecordSet
     Public Overridable Function Close() As Boolean Implements IRecordSet.Close
         Clear()
         Dispose()
+        Return True
     End Function
 
 End Class

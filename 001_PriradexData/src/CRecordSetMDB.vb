@@ -99,7 +99,7 @@ Public Class CRecordSetMDB
     End Function
 
     Public Overridable Function MovePrevius() As Boolean Implements IRecordSet.MovePrevius
-        If Not BOF Then
+        If Not BOF And HasRows Then
             RecordPointer -= 1
             Return True
         End If
@@ -110,6 +110,7 @@ Public Class CRecordSetMDB
         ' After Close the rows are gone, so Fields calls raise.
         Me.Clear()
         Me.Dispose()
+        Return True
     End Function
 
     Public Overridable ReadOnly Property CurrentDataRows() As DataRowCollection Implements IRecordSet.CurrentDataRows

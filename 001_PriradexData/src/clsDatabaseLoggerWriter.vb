@@ -6,7 +6,7 @@ Public Class clsDatabaseLoggerWriter
 
     Private cFileName As String = "c:\DatabaseLogger.txt"
 
-    Public Queue As New Queue
+    Public Queue As Queue = Collections.Queue.Synchronized(New Queue)
 
     Private WithEvents TimerWriter As New  _
     System.Timers.Timer(1000)

@@ -47,18 +47,33 @@ Public Class CConnectionOracleTests
 
     <Fact>
     Public Sub TransactionsRollBackAndEnd()
-        oCon.BeginTransaction()
+        Assert.True(oCon.BeginTransaction())
+        Assert.True(oCon.TransactionInProgress())
         Dim ex = Assert.Throws(Of Exception)(Function() oCon.BeginTransaction())
         Assert.Equal("Transaction already in progress.", ex.Message)
         oCon.ExecuteNonQuery("insert into drv_test (descr) values ('gone')")
-        oCon.RollBack()
+        Assert.True(oCon.RollBack())
         Assert.Equal(0, Count())
 
         oCon.BeginTransaction()
         oCon.ExecuteNonQuery("insert into drv_test (descr) values (:pDESCR)", New clsParameters(":pDESCR", "kept"))
-        oCon.EndTransaction()
+        Assert.True(oCon.EndTransaction())
+        Assert.False(oCon.TransactionInProgress())
         Assert.Equal(1, Count())
         Assert.Throws(Of Exception)(Function() oCon.RollBack())
+    End Sub
+
+    <Fact>
+    Public Sub ACommittingExecuteNonQueryEndsTheOpenTransaction()
+        oCon.BeginTransaction()
+        oCon.ExecuteNonQuery("insert into drv_test (descr) values ('a')", True)
+        Assert.False(oCon.TransactionInProgress())
+        oCon.BeginTransaction()
+        oCon.ExecuteNonQuery("insert into drv_test (descr) values ('b')", "ID", True)
+        oCon.BeginTransaction()
+        oCon.ExecuteNonQuery("insert into drv_test (descr) values ('gone')")
+        oCon.RollBack()
+        Assert.Equal(2, Count())
     End Sub
 
     <Fact>
@@ -73,9 +88,21 @@ Public Class CConnectionOracleTests
     <Fact>
     Public Sub SaveStreamLeavesTheBytesInTheBlob()
         oCon.ExecuteNonQuery("insert into drv_test (descr, dati) values ('a', null)")
-        oCon.SaveStream("drv_test", "dati", "descr = 'a'", New MemoryStream(New Byte() {1, 2, 3, 250}))
+        Assert.True(oCon.SaveStream("drv_test", "dati", "descr = 'a'", New MemoryStream(New Byte() {1, 2, 3, 250})))
         Dim oRS As IRecordSet = oCon.ExecuteQuery("select dati from drv_test")
         Assert.Equal(New Byte() {1, 2, 3, 250}, CType(oRS.Fields("dati").Value, Byte()))
+
+        Assert.Throws(Of Exception)(Function() oCon.SaveStream("drv_test", "dati", "descr = 'none'", New MemoryStream(New Byte() {1})))
+    End Sub
+
+    <Fact>
+    Public Sub SaveStreamInsideATransactionLeavesItToTheCaller()
+        oCon.BeginTransaction()
+        oCon.ExecuteNonQuery("insert into drv_test (descr, dati) values ('a', null)")
+        Assert.True(oCon.SaveStream("drv_test", "dati", "descr = 'a'", New MemoryStream(New Byte() {9})))
+        Assert.Equal(New Byte() {9}, CType(CType(oCon.ExecuteQuery("select dati from drv_test"), IRecordSet).Fields("dati").Value, Byte()))
+        oCon.RollBack()
+        Assert.Equal(0, Count())
     End Sub
 
     <Fact>

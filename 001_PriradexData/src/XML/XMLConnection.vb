@@ -216,7 +216,7 @@ Public Class XMLConnection
 
     Public Function TransactionInProgress() As Boolean Implements Priradex.Data.IConnection.TransactionInProgress
         'Indica se una transazione è in corso
-        Return True
+        Return False
     End Function
 
     Public Function ExecuteQuery(SqlQuery As String, Parameters As clsParameters) As DataTable Implements IConnection.ExecuteQuery

@@ -15,7 +15,7 @@ Public Class CConnectionOracle
     Private oConnection As System.Data.OracleClient.OracleConnection
     ''' <summary>
     ''' Nothing means no transaction is open. BeginTransaction refuses to start a second one, and
-    ''' EndTransaction and RollBack set it back to Nothing.
+    ''' EndTransaction, RollBack and a committing ExecuteNonQuery set it back to Nothing.
     ''' </summary>
     Private oTransaction As System.Data.OracleClient.OracleTransaction
     Private lLogAllRequests As Boolean = False
@@ -139,8 +139,8 @@ Public Class CConnectionOracle
     End Sub
     ''' <summary>
     ''' Runs one statement and returns the row count reported by the driver. With Commit True the
-    ''' open transaction is committed. When no transaction is open, this overload sends no commit of
-    ''' its own.
+    ''' open transaction is committed and dropped, as EndTransaction does. When no transaction is
+    ''' open, this overload sends no commit of its own.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Function ExecuteNonQuery(ByVal SqlQuery As String, Optional ByVal Commit As Boolean = False) As Integer Implements IConnection.ExecuteNonQuery
         Dim bRollBackPerformed As Boolean = False
@@ -163,7 +163,7 @@ Public Class CConnectionOracle
 
                 If oTransaction Is Nothing Then
                 Else
-                    oTransaction.Commit()
+                    EndTransaction()
                 End If
                 oCommand.Dispose()
             End If
@@ -210,7 +210,7 @@ Public Class CConnectionOracle
                 If oTransaction Is Nothing Then
                     lCommit = Me.Commit()
                 Else
-                    oTransaction.Commit()
+                    EndTransaction()
                     lCommit = True
                 End If
                 oCommand.Dispose()
@@ -257,7 +257,7 @@ Public Class CConnectionOracle
                 If oTransaction Is Nothing Then
                     lCommit = Me.Commit()
                 Else
-                    oTransaction.Commit()
+                    EndTransaction()
                     lCommit = True
                 End If
                 oCommand.Dispose()
@@ -298,7 +298,7 @@ Public Class CConnectionOracle
 
                 If oTransaction Is Nothing Then
                 Else
-                    oTransaction.Commit()
+                    EndTransaction()
                 End If
                 oCommand.Dispose()
             End If
@@ -384,6 +384,7 @@ Public Class CConnectionOracle
                     clsDatabaseLogger.WriteRequest(Me, "BeginTransaction()")
                 End If
                 oTransaction = oConnection.BeginTransaction()
+                Return True
             Catch ex As Exception
                 Throw New Exception(ex.Message, ex)
             End Try
@@ -404,6 +405,7 @@ Public Class CConnectionOracle
                 oTransaction.Commit()
                 oTransaction.Dispose()
                 oTransaction = Nothing
+                Return True
             Catch ex As Exception
                 Throw New Exception(ex.Message, ex)
             End Try
@@ -447,6 +449,7 @@ Public Class CConnectionOracle
                 oTransaction.Rollback()
                 oTransaction.Dispose()
                 oTransaction = Nothing
+                Return True
             Catch ex As Exception
                 Throw New Exception(ex.Message, ex)
             End Try
@@ -472,12 +475,14 @@ Public Class CConnectionOracle
         End Try
     End Function
     <System.Diagnostics.DebuggerStepThrough()> Public Function TransactionInProgress() As Boolean Implements IConnection.TransactionInProgress
+        Return Not oTransaction Is Nothing
     End Function
     ''' <summary>
     ''' Writes the stream into a blob column in two steps. First the column is reset to
     ''' empty_blob(). Then the row is selected FOR UPDATE and the bytes are written through its
-    ''' locator inside a separate transaction. Only the first row read is written, so cWhere should
-    ''' match exactly one row.
+    ''' locator inside a separate transaction, or inside the caller's open transaction, which is then
+    ''' left for the caller to end. Only the first row read is written, so cWhere should match
+    ''' exactly one row; a failure is thrown to the caller.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Function SaveStream(ByVal cTable As String, ByVal cFieldBlob As String, ByVal cWhere As String, ByVal oStream As System.IO.MemoryStream) As Boolean Implements IConnection.SaveStream
         Dim cQuery As String
@@ -505,8 +510,8 @@ Public Class CConnectionOracle
             End If
             Me.ExecuteNonQuery(cQuery)
             ' COMMIT is sent as a statement, so the reset is committed even when no transaction
-            ' object is open.
-            Me.ExecuteNonQuery("COMMIT")
+            ' object is open; an open one is left to its caller.
+            If oTransaction Is Nothing Then Me.ExecuteNonQuery("COMMIT")
 
             cQuery = "select " & cFieldBlob & " from " & cTable & " where " + cWhere + " for update"
             oCommand = New OracleClient.OracleCommand(cQuery, CType(Conn, OracleClient.OracleConnection))
@@ -517,7 +522,7 @@ Public Class CConnectionOracle
             Try
                 ' OracleLob can only be written inside a local transaction holding the row lock.
                 ' For that reason the FOR UPDATE select and the write share this transaction.
-                oCommand.Transaction = oCommand.Connection.BeginTransaction
+                oCommand.Transaction = If(oTransaction, oCommand.Connection.BeginTransaction)
                 oDataReader = oCommand.ExecuteReader(CommandBehavior.SingleResult)
                 oDataReader.Read()
                 oBlob = oDataReader.GetOracleLob(0)
@@ -525,12 +530,14 @@ Public Class CConnectionOracle
                 oStream.Position = 0
                 ' Length is converted to Integer, so the stream must be smaller than 2 GB.
                 oBlob.Write(oStream.ToArray, 0, CInt(oStream.Length))
-                oCommand.Transaction.Commit()
+                If oTransaction Is Nothing Then oCommand.Transaction.Commit()
             Catch ex As Exception
-                oCommand.Transaction.Rollback()
+                If oTransaction Is Nothing And Not oCommand.Transaction Is Nothing Then oCommand.Transaction.Rollback()
+                Throw
             End Try
+            Return True
         Catch ex As Exception
-
+            Throw New Exception(ex.Message, ex)
         End Try
     End Function
 End Class

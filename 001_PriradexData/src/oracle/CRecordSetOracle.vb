@@ -94,7 +94,7 @@ Namespace oracle
         End If
     End Function
     <System.Diagnostics.DebuggerStepThrough()> Public Overridable Function MovePrevius() As Boolean Implements IRecordSet.MovePrevius
-        If Not BOF Then
+        If Not BOF And HasRows Then
             RecordPointer -= 1
             Return True
         Else
