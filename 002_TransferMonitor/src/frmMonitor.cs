@@ -773,6 +773,7 @@ namespace TransferMonitor
                                 {
                                     this.UpdateRowToGrid(IdCinema, "TESSERE", "Errore Connessione");
                                     this.UpdateRowToGrid(IdCinema, "RATEI", "Errore Connessione");
+                                    oCon.Dispose();
                                 }
 
                                 oRSCount.MoveNext();

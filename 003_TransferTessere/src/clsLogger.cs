@@ -114,8 +114,9 @@ namespace TransferTessere
 
         public static void Init()
         {
-            // The flag is set before any work, so a failure while reading the configuration is
-            // never retried and the timer handler is attached only once.
+            // The flag is set before any work, under the instance lock, so a failure while reading
+            // the configuration is never retried and the timer handler is attached only once.
+            lock (oLockSingleInstance)
             if (!lInitilized)
             {
                 lInitilized = true;
@@ -190,7 +191,7 @@ namespace TransferTessere
 
 
         //timer di gestione della coda messaggi
-        public static System.Collections.Queue QueueMessages = new System.Collections.Queue(); //invio tramite accodamente in una coda. Cosi'non rallento l'applicativo
+        public static System.Collections.Queue QueueMessages = System.Collections.Queue.Synchronized(new System.Collections.Queue()); //invio tramite accodamente in una coda. Cosi'non rallento l'applicativo
         /// <summary>
         /// The queue is checked every 100 ms.
         /// </summary>
@@ -291,6 +292,7 @@ namespace TransferTessere
                     }
 
                     emailClient.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials;
+                    emailClient.SendCompleted += (sender, e) => { emailMessage.Dispose(); emailClient.Dispose(); };
                     // The send is asynchronous, so delivery failures are not caught by this
                     // method's catch; only errors while building the message are.
                     emailClient.SendAsync(emailMessage, new object());
@@ -308,17 +310,20 @@ namespace TransferTessere
         /// </summary>
         public static void RaiseEventLogger(Object message, EnumTypeLog TypeLog)
         {
-            // The null check avoids invoking an event with no subscribers.
-            if (Instance.LoggerEvent != null) //controllo prima che ci sia qualcuno che ascolta
+            // The null check avoids invoking an event with no subscribers; it is made on a copy, so
+            // a listener leaving meanwhile cannot empty it.
+            clsLoggerEventHandler oLoggerEvent = Instance.LoggerEvent;
+            if (oLoggerEvent != null) //controllo prima che ci sia qualcuno che ascolta
             {
-                Instance.LoggerEvent(message, null, TypeLog);
+                oLoggerEvent(message, null, TypeLog);
             }
         }
         public static void RaiseEventLogger(Object message, Exception exception, EnumTypeLog TypeLog)
         {
-            if (Instance.LoggerEvent != null) //controllo prima che ci sia qualcuno che ascolta
+            clsLoggerEventHandler oLoggerEvent = Instance.LoggerEvent;
+            if (oLoggerEvent != null) //controllo prima che ci sia qualcuno che ascolta
             {
-                Instance.LoggerEvent(message, exception, TypeLog);
+                oLoggerEvent(message, exception, TypeLog);
             }
         }
 

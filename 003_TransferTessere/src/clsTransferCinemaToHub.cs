@@ -784,11 +784,11 @@ namespace TransferTessere
                                             //      l'eliminazione dalla tabella CINEMA sono riuscite.
                                             if (lRet)
                                             {
-                                                // CINEMA is committed first. If the HUB commit then
-                                                // fails, the record has already been deleted locally
-                                                // and is not on the hub.
-                                                ConnectionCINEMA.EndTransaction();
+                                                // HUB is committed first. If that commit fails, the
+                                                // catch below rolls CINEMA back and the record stays
+                                                // local for the next pass.
                                                 ConnectionHUB.EndTransaction();
+                                                ConnectionCINEMA.EndTransaction();
                                             }
                                             else
                                             {

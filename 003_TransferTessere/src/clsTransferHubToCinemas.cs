@@ -273,6 +273,7 @@ namespace TransferTessere
             }
             catch (Exception exLoadConfiguration)
             {
+                lRet = false;
                 clsLogger.Debug("clsTransferHubToCinemas ERROR LoadConfiguration exLoadConfiguration", exLoadConfiguration);
             }
             if (lRet == false)
@@ -319,17 +320,12 @@ namespace TransferTessere
         }
 
         /// <summary>
-        /// This runs on a watcher thread. While cinemas are running, the reload is only flagged,
-        /// and ExportCinemas performs it once every thread has finished.
+        /// This runs on a watcher thread. The reload is only flagged, and ExportCinemas performs it
+        /// on its own thread once every cinema thread has finished.
         /// </summary>
         private void CaptureFileIniChange(object sender, FileSystemEventArgs e)
         {
-            if (Working)
-            {
-                lWaitingToReload = true;
-                return;
-            }
-            lCanExecute = LoadConfiguration();
+            lWaitingToReload = true;
         }
 
         public void AskToStop()

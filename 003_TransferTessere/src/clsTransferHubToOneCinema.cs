@@ -1206,8 +1206,9 @@ namespace TransferTessere
                 }
                 else
                 { 
-                    sSql = "delete from RRS_TEX_NOT_EXPORTED where ID_ORDINE_OPERAZIONE_HO = :pID_ORDINE_OPERAZIONE_HO";
+                    sSql = "delete from RRS_TEX_NOT_EXPORTED where ID_ORDINE_OPERAZIONE_HO = :pID_ORDINE_OPERAZIONE_HO and IDCINEMA = :pIDCINEMA";
                     oPrams.Add(":pID_ORDINE_OPERAZIONE_HO", long.Parse(oRS.Fields("id_ordine_operazione_ho").Value.ToString()));
+                    oPrams.Add(":pIDCINEMA", long.Parse(oRS.Fields("idcinema").Value.ToString()));
 
                     ConnectionHUB.ExecuteNonQuery(sSql, oPrams, true);
                 }
@@ -1324,9 +1325,11 @@ namespace TransferTessere
                 } 
                 else 
                 { 
-                    // Deletion matches on the central order id alone, with no cinema filter.
-                    string sSql2 = "delete from RRS_SMART_TEX_NOT_EXPORTED where ID_ORDINE_OPERAZIONE_HO = :pID_ORDINE_OPERAZIONE_HO";
+                    // Deletion matches on the central order id and the cinema, as the hub's own
+                    // records do.
+                    string sSql2 = "delete from RRS_SMART_TEX_NOT_EXPORTED where ID_ORDINE_OPERAZIONE_HO = :pID_ORDINE_OPERAZIONE_HO and IDCINEMA = :pIDCINEMA";
                     oPrams.Add(":pID_ORDINE_OPERAZIONE_HO", long.Parse(oRS.Fields("id_ordine_operazione_ho").Value.ToString()));
+                    oPrams.Add(":pIDCINEMA", long.Parse(oRS.Fields("idcinema").Value.ToString()));
 
                     ConnectionHUB.ExecuteNonQuery(sSql2, oPrams, true);
                 }

@@ -60,6 +60,7 @@ namespace WServiceTransferCinemaToHub
             //Abilitare funzioni
             this.CanPauseAndContinue = false;
             this.CanStop = true;
+            this.CanShutdown = true;
 
 
         }
@@ -82,6 +83,9 @@ namespace WServiceTransferCinemaToHub
             clsLogger.Debug("WServiceTransferCinemaToHub OnStop");
 
             clsLogger.SendMail("STOP", null, EnumTypeLog.LogInfo, "");
+
+            // An export that has not begun yet is not begun any more; OnStart starts the timer again.
+            TimerStart.Stop();
 
             if (oTexCinemaToHub.Working) { oTexCinemaToHub.RequestToStop(); }
 

@@ -67,6 +67,7 @@ namespace WServiceTransferHubToCinema
 
 			this.CanPauseAndContinue = false;
 			this.CanStop = true;
+			this.CanShutdown = true;
 		}
 
 		private void TimerStart_Elapsed(object sender, ElapsedEventArgs e)
@@ -95,6 +96,8 @@ namespace WServiceTransferHubToCinema
 		{
 			clsLogger.Debug("WServiceTransferHubToCinema OnStop");
 			clsLogger.SendMail("STOP", null, EnumTypeLog.NotifyMail);
+			// An export that has not begun yet is not begun any more; OnStart starts the timer again.
+			this.TimerStart.Stop();
 			if (oTexHubToCinemas.Working)
 			{
 				oTexHubToCinemas.AskToStop();

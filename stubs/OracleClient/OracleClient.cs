@@ -90,7 +90,12 @@ namespace System.Data.OracleClient
         }
 
         public void Commit() { Npgsql.Commit(); }
-        public void Rollback() { Npgsql.Rollback(); }
+
+        /// <summary>
+        /// A transaction whose commit failed is already over on the server, as on Oracle, so
+        /// there is nothing left to roll back.
+        /// </summary>
+        public void Rollback() { if (Npgsql.Connection != null) Npgsql.Rollback(); }
         public void Dispose() { Npgsql.Dispose(); }
     }
 

@@ -103,6 +103,27 @@ namespace TransferTessere.Tests
         }
 
         [Fact]
+        public void AFailedHubCommitKeepsTheLocalRow()
+        {
+            // A deferred unique key lets the hub take the insert and refuse its commit.
+            Db.Exec("INET", "alter table rs_tessere add constraint rs_tessere_once unique (id_ordine_operazione) deferrable initially deferred",
+                "insert into rs_tessere values (5, 1, 'V', 1002, 99, 1)");
+            try
+            {
+                AddBalance(5, "99", 5);
+                oService.Start();
+
+                Assert.True(Db.WaitFor(() => oService.Log.Contains("Export RollBack CINEMA e HUB")));
+                Assert.Equal(1, Db.Count("CINEMA", "rs_tessere"));
+                Assert.True(oService.Stop());
+            }
+            finally
+            {
+                Db.Exec("INET", "alter table rs_tessere drop constraint rs_tessere_once");
+            }
+        }
+
+        [Fact]
         public void AChangedIniIsReloaded()
         {
             string ini = File.ReadAllText(oService.Ini);

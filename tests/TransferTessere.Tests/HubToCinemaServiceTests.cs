@@ -104,6 +104,11 @@ namespace TransferTessere.Tests
             AddSale(20, 1, "A", 1001);
             AddBalance(21, 1, 9999, -4);
             AddBalance(22, 2, 8888, 6);
+            // Cinema 2's set-aside copies under the same central ids as cinema 1's records.
+            Db.Exec("INET", "create table rrs_smart_tex_not_exported as select * from rrs_smart_tessere where id_ordine_operazione_ho = -1",
+                "create table rrs_tex_not_exported as select * from rrs_tessere where id_ordine_operazione_ho = -1",
+                "insert into rrs_smart_tex_not_exported (id_ordine_operazione_ho, idcinema) values (20, 2)",
+                "insert into rrs_tex_not_exported (id_ordine_operazione_ho, idcinema) values (21, 2)");
             oService.Start();
 
             Assert.True(Db.WaitFor(() => OnHub("idcinema = 1") == 0 && Db.Count("INET", "user_tables", "table_name = 'RRS_TEX_NOT_EXPORTED'") == 1 &&
@@ -112,7 +117,9 @@ namespace TransferTessere.Tests
             Assert.Equal(0, card["ENABLED"]);
             Assert.Equal(DBNull.Value, card["DOTAZIONEF"]);
             Assert.Equal(1, Db.Count("INET", "rrs_tessere", "id_ordine_operazione_ho = 22"));
-            Assert.Equal(0, Db.Count("INET", "rrs_tex_not_exported", "id_ordine_operazione_ho = 21"));
+            Assert.Equal(0, Db.Count("INET", "rrs_tex_not_exported", "id_ordine_operazione_ho = 21 and idcinema = 1"));
+            Assert.Equal(1, Db.Count("INET", "rrs_tex_not_exported", "id_ordine_operazione_ho = 21 and idcinema = 2"));
+            Assert.Equal(1, Db.Count("INET", "rrs_smart_tex_not_exported", "id_ordine_operazione_ho = 20 and idcinema = 2"));
         }
 
         [Fact]
@@ -146,6 +153,24 @@ namespace TransferTessere.Tests
             Thread.Sleep(3000);
             Assert.Equal(1, OnHub("idcinema = 2"));
             Assert.Equal(0, Card("CINEMA2", 2001)["RIMANENZA"]);
+        }
+
+        [Fact]
+        public void AChangedIniReloadsTheCinemaList()
+        {
+            Db.Exec("INET", "update elenco_cinema set enabled = 0 where idcinema = 2");
+            AddCard("CINEMA2", 2001, 0);
+            AddBalance(60, 2, 2001, 5);
+            oService.Start();
+
+            Assert.True(Db.WaitFor(() => Db.Count("INET", "user_tables", "table_name = 'RRS_SMART_TEX_NOT_EXPORTED'") == 1));
+            Thread.Sleep(3000);
+            Assert.Equal(1, OnHub("idcinema = 2"));
+
+            Db.Exec("INET", "update elenco_cinema set enabled = 1 where idcinema = 2");
+            File.WriteAllText(oService.Ini, File.ReadAllText(oService.Ini));
+            Assert.True(Db.WaitFor(() => OnHub("idcinema = 2") == 0));
+            Assert.Equal(5, Card("CINEMA2", 2001)["RIMANENZA"]);
         }
 
         [Fact]
