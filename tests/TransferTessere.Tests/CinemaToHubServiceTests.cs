@@ -11,7 +11,7 @@ namespace TransferTessere.Tests
     /// </summary>
     public class CinemaToHubServiceTests : IDisposable
     {
-        readonly ServiceHost oService = new ServiceHost("004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
+        readonly ServiceHost oService = new ServiceHost("WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
 
         public CinemaToHubServiceTests()
         {

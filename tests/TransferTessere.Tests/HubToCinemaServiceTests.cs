@@ -12,7 +12,7 @@ namespace TransferTessere.Tests
     /// </summary>
     public class HubToCinemaServiceTests : IDisposable
     {
-        readonly ServiceHost oService = new ServiceHost("005_WServiceTransferHubToCinema", "WServiceTransferHubToCinema");
+        readonly ServiceHost oService = new ServiceHost("WServiceTransferHubToCinema", "WServiceTransferHubToCinema");
 
         public HubToCinemaServiceTests()
         {

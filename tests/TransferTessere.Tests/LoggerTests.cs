@@ -94,8 +94,8 @@ namespace TransferTessere.Tests
         [Fact]
         public void BothServicesMailTheirStartAndStop()
         {
-            foreach (string[] service in new[] { new[] { "004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub" },
-                                                 new[] { "005_WServiceTransferHubToCinema", "WServiceTransferHubToCinema" } })
+            foreach (string[] service in new[] { new[] { "WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub" },
+                                                 new[] { "WServiceTransferHubToCinema", "WServiceTransferHubToCinema" } })
             {
                 using (var host = new ServiceHost(service[0], service[1]))
                 {

@@ -94,13 +94,13 @@ namespace TransferTessere.Tests
         [Fact]
         public void TellsTheSidesApartAndFindsTheirService()
         {
-            Open("004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
+            Open("WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
             Assert.Equal("Trasferimento Tessere dal Cinema al Databse Centrale", oMonitor.Text);
             Assert.True(Pump(() => StartStop.Enabled && StartStop.Text == "Avvia Servizio"));
             oMonitor.Dispose();
             oService.Dispose();
 
-            Open("005_WServiceTransferHubToCinema", "WServiceTransferHubToCinema");
+            Open("WServiceTransferHubToCinema", "WServiceTransferHubToCinema");
             Assert.Equal("Trasferimento Tessere da Databse Centrale ai Cinema", oMonitor.Text);
             Assert.True(Pump(() => StartStop.Enabled && StartStop.Text == "Avvia Servizio"));
         }
@@ -108,7 +108,7 @@ namespace TransferTessere.Tests
         [Fact]
         public void TheStartStopButtonStopsAndStartsTheService()
         {
-            Open("004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
+            Open("WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
             oService.Start();
             int nFirstPid = oService.Pid;
             Assert.True(Pump(() => StartStop.Enabled && StartStop.Text == "Arresta Servizio"));
@@ -134,7 +134,7 @@ namespace TransferTessere.Tests
             Db.Exec("CINEMA2", "delete from rs_smart_tessere", "delete from rs_tessere",
                 "insert into rs_tessere (id_ordine_operazione, idcinema) values (1, 2)",
                 "insert into rs_tessere (id_ordine_operazione, idcinema) values (2, 2)");
-            Open("005_WServiceTransferHubToCinema", "WServiceTransferHubToCinema");
+            Open("WServiceTransferHubToCinema", "WServiceTransferHubToCinema");
 
             ClickCounter();
             Assert.Equal(8, Control<DataGridView>(oMonitor, "dgvStatistics").Rows.Count);
@@ -153,7 +153,7 @@ namespace TransferTessere.Tests
         public void TheCounterShowsOneRowPerTipoOnTheCinemaSide()
         {
             PendingAtCinema1();
-            Open("004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
+            Open("WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
 
             ClickCounter();
             DataGridView grid = Control<DataGridView>(oMonitor, "dgvStatistics");
@@ -166,7 +166,7 @@ namespace TransferTessere.Tests
         [Fact]
         public void ConfiguraSavesAnEditToTheIni()
         {
-            Open("004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
+            Open("WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
             OnDialog<frmConfig>(dialog =>
             {
                 TextBox text = Control<TextBox>(dialog, "txtConfig");
@@ -180,7 +180,7 @@ namespace TransferTessere.Tests
         [Fact]
         public void VisualizzaLogShowsTheLogWhileAServiceHoldsIt()
         {
-            Open("004_WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
+            Open("WServiceTransferCinemaToHub", "WServiceTransferCinemaToHub");
             string text = "";
             using (var log = new StreamWriter(new FileStream(Path.Combine(oService.Folder, "TransferTessere.log"), FileMode.Create, FileAccess.Write, FileShare.ReadWrite)))
             {
