@@ -567,7 +567,7 @@ namespace TransferTessere
             bool lRet = false;
             bool lErrorOccurred = false;
             IRecordSet RS = null;
-            string cInsMsgQueque = "";
+            string cSql = "";
             EnumTypeRecord TypeRecord;
             int IdOrdineOperazione = 0;
 
@@ -625,67 +625,67 @@ namespace TransferTessere
 
                                     if (TypeRecord == EnumTypeRecord.Abbonamento)
                                     {
-                                        cInsMsgQueque = "insert into RS_SMART_TESSERE ";
-                                        cInsMsgQueque += " (";
-                                        cInsMsgQueque += " ID_ORDINE_OPERAZIONE,";
-                                        cInsMsgQueque += " IDCINEMA,";
-                                        cInsMsgQueque += " VENDUTO_ANNULLATO,";
-                                        cInsMsgQueque += " IDVEND,";
-                                        cInsMsgQueque += " IDTEX,";
-                                        cInsMsgQueque += " PIN,";
-                                        cInsMsgQueque += " TIPO_TURNO,";
-                                        cInsMsgQueque += " NUMERO_EVENTI,";
-                                        cInsMsgQueque += " VALIDITA,";
-                                        cInsMsgQueque += " CODICE_ABBONAMENTO,";
-                                        cInsMsgQueque += " NUM_PROG_ABB,";
-                                        cInsMsgQueque += " RATEO,";
-                                        cInsMsgQueque += " IVA_RATEO,";
-                                        cInsMsgQueque += " RATEO_IMP_INTR,";
-                                        cInsMsgQueque += " CAUSALE_OR,";
-                                        cInsMsgQueque += " CORRISPETTIVOTITOLO,";
-                                        cInsMsgQueque += " CORRISPETTIVOPREVENDITA,";
-                                        cInsMsgQueque += " IVATITOLO,";
-                                        cInsMsgQueque += " IVAPREVENDITA,";
-                                        cInsMsgQueque += " TIPO_TITOLO,";
-                                        cInsMsgQueque += " DATA_EMI,";
-                                        cInsMsgQueque += " CF_ORGANIZZATORE,";
-                                        cInsMsgQueque += " TIPO_IVA,";
-                                        cInsMsgQueque += " NOMEPRE";
-                                        cInsMsgQueque += " ) values (";
-                                        cInsMsgQueque += RS.Fields("id_ordine_operazione").Value.ToString() + ",";
-                                        cInsMsgQueque += RS.Fields("idcinema").Value.ToString() + ",";
+                                        cSql = "insert into RS_SMART_TESSERE ";
+                                        cSql += " (";
+                                        cSql += " ID_ORDINE_OPERAZIONE,";
+                                        cSql += " IDCINEMA,";
+                                        cSql += " VENDUTO_ANNULLATO,";
+                                        cSql += " IDVEND,";
+                                        cSql += " IDTEX,";
+                                        cSql += " PIN,";
+                                        cSql += " TIPO_TURNO,";
+                                        cSql += " NUMERO_EVENTI,";
+                                        cSql += " VALIDITA,";
+                                        cSql += " CODICE_ABBONAMENTO,";
+                                        cSql += " NUM_PROG_ABB,";
+                                        cSql += " RATEO,";
+                                        cSql += " IVA_RATEO,";
+                                        cSql += " RATEO_IMP_INTR,";
+                                        cSql += " CAUSALE_OR,";
+                                        cSql += " CORRISPETTIVOTITOLO,";
+                                        cSql += " CORRISPETTIVOPREVENDITA,";
+                                        cSql += " IVATITOLO,";
+                                        cSql += " IVAPREVENDITA,";
+                                        cSql += " TIPO_TITOLO,";
+                                        cSql += " DATA_EMI,";
+                                        cSql += " CF_ORGANIZZATORE,";
+                                        cSql += " TIPO_IVA,";
+                                        cSql += " NOMEPRE";
+                                        cSql += " ) values (";
+                                        cSql += RS.Fields("id_ordine_operazione").Value.ToString() + ",";
+                                        cSql += RS.Fields("idcinema").Value.ToString() + ",";
                                         // Text values are quoted with single quotes doubled;
                                         // numbers are inserted as their text form.
-                                        cInsMsgQueque += "'" + RS.Fields("venduto_annullato").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += RS.Fields("idvend").Value.ToString() + ",";
-                                        cInsMsgQueque += RS.Fields("idtex").Value.ToString() + ",";
-                                        cInsMsgQueque += RS.Fields("pin").Value.ToString() + ",";
-                                        cInsMsgQueque += "'" + RS.Fields("tipo_turno").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += RS.Fields("numero_eventi").Value.ToString() + ",";
+                                        cSql += "'" + RS.Fields("venduto_annullato").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += RS.Fields("idvend").Value.ToString() + ",";
+                                        cSql += RS.Fields("idtex").Value.ToString() + ",";
+                                        cSql += RS.Fields("pin").Value.ToString() + ",";
+                                        cSql += "'" + RS.Fields("tipo_turno").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += RS.Fields("numero_eventi").Value.ToString() + ",";
                                         // Dates go through DateTime.Parse of the provider's
                                         // string, which depends on the current culture, then
                                         // through GetDateToOracle.
-                                        cInsMsgQueque += GetDateToOracle(DateTime.Parse(RS.Fields("validita").Value.ToString())) + ",";
-                                        cInsMsgQueque += "'" + RS.Fields("codice_abbonamento").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += RS.Fields("num_prog_abb").Value.ToString() + ",";
+                                        cSql += GetDateToOracle(DateTime.Parse(RS.Fields("validita").Value.ToString())) + ",";
+                                        cSql += "'" + RS.Fields("codice_abbonamento").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += RS.Fields("num_prog_abb").Value.ToString() + ",";
                                         // Decimal commas from an Italian-style culture are turned
                                         // into dots so Oracle reads them as numbers.
-                                        cInsMsgQueque += RS.Fields("rateo").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += RS.Fields("iva_rateo").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += RS.Fields("rateo_imp_intr").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += "'" + RS.Fields("causale_or").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += RS.Fields("corrispettivotitolo").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += RS.Fields("corrispettivoprevendita").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += RS.Fields("ivatitolo").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += RS.Fields("ivaprevendita").Value.ToString().Replace(",", ".") + ",";
-                                        cInsMsgQueque += "'" + RS.Fields("tipo_titolo").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += GetDateToOracle(DateTime.Parse(RS.Fields("data_emi").Value.ToString())) + ",";
-                                        cInsMsgQueque += "'" + RS.Fields("cf_organizzatore").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += "'" + RS.Fields("tipo_iva").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += "'" + RS.Fields("nomepre").Value.ToString().Replace("'", "''") + "'";
-                                        cInsMsgQueque += ")";
-                                        clsLogger.Info("Export inserimento abbonamento " + cInsMsgQueque);
-                                        rows = int.Parse(ConnectionHUB.ExecuteNonQuery(cInsMsgQueque, false).ToString());
+                                        cSql += RS.Fields("rateo").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += RS.Fields("iva_rateo").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += RS.Fields("rateo_imp_intr").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += "'" + RS.Fields("causale_or").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += RS.Fields("corrispettivotitolo").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += RS.Fields("corrispettivoprevendita").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += RS.Fields("ivatitolo").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += RS.Fields("ivaprevendita").Value.ToString().Replace(",", ".") + ",";
+                                        cSql += "'" + RS.Fields("tipo_titolo").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += GetDateToOracle(DateTime.Parse(RS.Fields("data_emi").Value.ToString())) + ",";
+                                        cSql += "'" + RS.Fields("cf_organizzatore").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += "'" + RS.Fields("tipo_iva").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += "'" + RS.Fields("nomepre").Value.ToString().Replace("'", "''") + "'";
+                                        cSql += ")";
+                                        clsLogger.Info("Export inserimento abbonamento " + cSql);
+                                        rows = ConnectionHUB.ExecuteNonQuery(cSql, false);
                                         // Exactly one inserted row counts as success; any other
                                         // count rolls back HUB.
                                         lRet = rows == 1;
@@ -700,26 +700,26 @@ namespace TransferTessere
                                     }
                                     else if (TypeRecord == EnumTypeRecord.Rateo)
                                     {
-                                        cInsMsgQueque = "insert into RS_TESSERE";
-                                        cInsMsgQueque += "(";
-                                        cInsMsgQueque += " ID_ORDINE_OPERAZIONE,";
-                                        cInsMsgQueque += " IDCINEMA,";
-                                        cInsMsgQueque += " VENDUTO_ANNULLATO,";
-                                        cInsMsgQueque += " IDTEX,";
-                                        cInsMsgQueque += " PIN,";
-                                        cInsMsgQueque += " VAL";
-                                        cInsMsgQueque += ")";
-                                        cInsMsgQueque += " values ";
-                                        cInsMsgQueque += "(";
-                                        cInsMsgQueque += RS.Fields("id_ordine_operazione").Value.ToString() + ",";
-                                        cInsMsgQueque += RS.Fields("idcinema").Value.ToString() + ",";
-                                        cInsMsgQueque += "'" + RS.Fields("venduto_annullato").Value.ToString().Replace("'", "''") + "',";
-                                        cInsMsgQueque += RS.Fields("idtex").Value.ToString() + ",";
-                                        cInsMsgQueque += RS.Fields("pin").Value.ToString() + ",";
-                                        cInsMsgQueque += RS.Fields("val").Value.ToString();
-                                        cInsMsgQueque += ")";
-                                        clsLogger.Info("Export inserimento rateo " + cInsMsgQueque);
-                                        rows = int.Parse(ConnectionHUB.ExecuteNonQuery(cInsMsgQueque, false).ToString());
+                                        cSql = "insert into RS_TESSERE";
+                                        cSql += "(";
+                                        cSql += " ID_ORDINE_OPERAZIONE,";
+                                        cSql += " IDCINEMA,";
+                                        cSql += " VENDUTO_ANNULLATO,";
+                                        cSql += " IDTEX,";
+                                        cSql += " PIN,";
+                                        cSql += " VAL";
+                                        cSql += ")";
+                                        cSql += " values ";
+                                        cSql += "(";
+                                        cSql += RS.Fields("id_ordine_operazione").Value.ToString() + ",";
+                                        cSql += RS.Fields("idcinema").Value.ToString() + ",";
+                                        cSql += "'" + RS.Fields("venduto_annullato").Value.ToString().Replace("'", "''") + "',";
+                                        cSql += RS.Fields("idtex").Value.ToString() + ",";
+                                        cSql += RS.Fields("pin").Value.ToString() + ",";
+                                        cSql += RS.Fields("val").Value.ToString();
+                                        cSql += ")";
+                                        clsLogger.Info("Export inserimento rateo " + cSql);
+                                        rows = ConnectionHUB.ExecuteNonQuery(cSql, false);
                                         lRet = rows == 1;
                                         if (!lRet)
                                         {
@@ -745,9 +745,9 @@ namespace TransferTessere
 
                                             if (TypeRecord == EnumTypeRecord.Abbonamento)
                                             {
-                                                cInsMsgQueque = "delete from CINEMA.RS_SMART_TESSERE where ID_ORDINE_OPERAZIONE = " + IdOrdineOperazione.ToString();
-                                                clsLogger.Info("Export eliminazione abbonamento da Cinema " + cInsMsgQueque);
-                                                rows = int.Parse(ConnectionCINEMA.ExecuteNonQuery(cInsMsgQueque, false).ToString());
+                                                cSql = "delete from CINEMA.RS_SMART_TESSERE where ID_ORDINE_OPERAZIONE = " + IdOrdineOperazione.ToString();
+                                                clsLogger.Info("Export eliminazione abbonamento da Cinema " + cSql);
+                                                rows = ConnectionCINEMA.ExecuteNonQuery(cSql, false);
                                                 // The delete must remove exactly one row; 0 means
                                                 // the row was already gone and the HUB insert is
                                                 // undone.
@@ -763,9 +763,9 @@ namespace TransferTessere
                                             }
                                             else if (TypeRecord == EnumTypeRecord.Rateo)
                                             {
-                                                cInsMsgQueque = "delete from CINEMA.RS_TESSERE where ID_ORDINE_OPERAZIONE = " + IdOrdineOperazione.ToString();
-                                                clsLogger.Info("Export eliminazione rateo da Cinema " + cInsMsgQueque);
-                                                rows = int.Parse(ConnectionCINEMA.ExecuteNonQuery(cInsMsgQueque, false).ToString());
+                                                cSql = "delete from CINEMA.RS_TESSERE where ID_ORDINE_OPERAZIONE = " + IdOrdineOperazione.ToString();
+                                                clsLogger.Info("Export eliminazione rateo da Cinema " + cSql);
+                                                rows = ConnectionCINEMA.ExecuteNonQuery(cSql, false);
                                                 lRet = rows == 1;
                                                 if (!lRet)
                                                 {
@@ -803,7 +803,7 @@ namespace TransferTessere
                                             clsLogger.Warn("Export RollBack CINEMA e HUB");
                                             ConnectionCINEMA.RollBack();
                                             ConnectionHUB.RollBack();
-                                            clsLogger.Error("Export ERROR query = " + cInsMsgQueque + " exWriteToCINEMA", exWriteToCINEMA);
+                                            clsLogger.Error("Export ERROR query = " + cSql + " exWriteToCINEMA", exWriteToCINEMA);
                                         }
                                     }
                                     else
@@ -812,7 +812,7 @@ namespace TransferTessere
                                         //    Potrebbe non chiudersi proprio per l'errore avvenuto che ha reso lRet = falso. 
                                         //    Quindi chiudere anche qui
                                         clsLogger.Warn("Export RollBack HUB");
-                                        clsLogger.Warn("Export ERROR Nessun record aggiunto " + cInsMsgQueque);
+                                        clsLogger.Warn("Export ERROR Nessun record aggiunto " + cSql);
                                         // Reached when the insert count was not 1. The HUB
                                         // transaction is rolled back so the next pass starts a new
                                         // one.
@@ -824,7 +824,7 @@ namespace TransferTessere
                                 {
                                     clsLogger.Warn("Export RollBack HUB");
                                     ConnectionHUB.RollBack();
-                                    clsLogger.Error("Export ERROR query = " + cInsMsgQueque + " exWriteToHUB", exWriteToHUB);
+                                    clsLogger.Error("Export ERROR query = " + cSql + " exWriteToHUB", exWriteToHUB);
 
                                 }
                                 // Runs on both success and failure so the record set is always
