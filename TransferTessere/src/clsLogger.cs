@@ -215,7 +215,7 @@ namespace TransferTessere
                     clsMessageLog oTmpMessage = null;
                     // A failed dequeue or cast gives null, and that item is skipped rather than
                     // ending the whole batch.
-                    try { oTmpMessage = (((clsMessageLog)(QueueMessages.Dequeue()))); } catch { oTmpMessage = null; }
+                    try { oTmpMessage = (clsMessageLog)QueueMessages.Dequeue(); } catch { oTmpMessage = null; }
 
                     if (oTmpMessage != null)
                     {
@@ -260,7 +260,7 @@ namespace TransferTessere
                     emailMessage.From = new System.Net.Mail.MailAddress(MailAccount);
                     // For example, with MailDescr "Sede" an error gives a subject of
                     // "TransferTessere Sede Error" followed by the current date and time.
-                    emailMessage.Subject = "TransferTessere "+MailDescr+ " " + ((EnumTypeLog)(TypeLog)).ToString() +" "+ DateTime.Now.ToShortDateString() + " " + DateTime.Now.ToLongTimeString();
+                    emailMessage.Subject = "TransferTessere "+MailDescr+ " " + TypeLog.ToString() +" "+ DateTime.Now.ToShortDateString() + " " + DateTime.Now.ToLongTimeString();
 
 
                     System.Net.Mail.SmtpClient emailClient;

@@ -475,7 +475,7 @@ namespace TransferTessere
                                 oCinemaDescriptor = (clsCinemaDescriptor)oDictionaryEntry.Value;
                                 if (!CinemaWaiting.Contains(oCinemaDescriptor) && !CinemasThreads.ContainsKey(oCinemaDescriptor.IdCinema))
                                 {
-                                    CinemaWaiting.Enqueue((clsCinemaDescriptor)oDictionaryEntry.Value);
+                                    CinemaWaiting.Enqueue(oCinemaDescriptor);
                                 }
                             }
                         }

@@ -635,8 +635,7 @@ namespace TransferTessere
                                         oPars.Add(":pTIPO_IVA", oRS.Fields("tipo_iva").Value.ToString());
                                         oPars.Add(":pNOMEPRE", oRS.Fields("nomepre").Value.ToString());
 
-                                        int i = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString());
-                                        nNumRecInsertedDB = int.Parse(i.ToString());
+                                        nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
                                         // set the value the rows afected by query
                                         lRet = (nNumRecInsertedDB == 1);
 
@@ -699,7 +698,7 @@ namespace TransferTessere
                                             oPars.Add(":pVAL_TESSERA", decimal.Parse(oRS.Fields("corrispettivotitolo").Value.ToString()));
                                             oPars.Add(":pVAL_SERVIZI", decimal.Parse(oRS.Fields("corrispettivoprevendita").Value.ToString()));
 
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString ());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
                                             lRet = (nNumRecInsertedDB == 1);
 
                                             if (lRet == false)
@@ -729,7 +728,7 @@ namespace TransferTessere
                                                 oPars.Add(":pIDTEX", long.Parse(oRS.Fields("idtex").Value.ToString()));
                                                 oPars.Add(":pPIN", long.Parse(oRS.Fields("pin").Value.ToString()));
 
-                                                nNumRecDeletedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString()); ;
+                                                nNumRecDeletedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
                                             }
                                         }
                                     }
@@ -775,7 +774,7 @@ namespace TransferTessere
                                             oPars.Add(":pIDTEX", long.Parse(oRS.Fields("idtex").Value.ToString()));
                                             oPars.Add(":pPIN", long.Parse(oRS.Fields("pin").Value.ToString()));
 
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars,false).ToString());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars,false);
 
                                         }
                                         else
@@ -811,7 +810,7 @@ namespace TransferTessere
                                             oPars.Add(":pIDTEX", long.Parse(oRS.Fields("idtex").Value.ToString()));
                                             oPars.Add(":pPIN", long.Parse(oRS.Fields("pin").Value.ToString()));
 
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
 
                                             // A cancellation disables the card and clears
                                             // DOTAZIONEF. The counters are still reset from the
@@ -835,7 +834,7 @@ namespace TransferTessere
                                             oPars.Add(":pIDTEX", long.Parse(oRS.Fields("idtex").Value.ToString()));
                                             oPars.Add(":pPIN", long.Parse(oRS.Fields("pin").Value.ToString()));
 
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
 
                                         }
                                         lRet = true;
@@ -896,7 +895,7 @@ namespace TransferTessere
                                     // The RS_TEMP_TESSERE row is written before RIMANENZA changes
                                     // and is deleted again at the end, all inside the cinema
                                     // transaction.
-                                    nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString());
+                                    nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
                                     // set the value the rows afected by query
                                     lRet = (nNumRecInsertedDB == 1);
 
@@ -919,7 +918,7 @@ namespace TransferTessere
                                             oPars.Add(":pIDTEX", long.Parse(oRS.Fields("idtex").Value.ToString()));
                                             oPars.Add(":pPIN", long.Parse(oRS.Fields("pin").Value.ToString()));
 
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars,false).ToString());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars,false);
                                             // A top-up must update exactly one card row, or the
                                             // record fails.
                                             lRet = (nNumRecInsertedDB == 1);
@@ -944,7 +943,7 @@ namespace TransferTessere
                                             // A deduction is accepted whatever the row count, so a
                                             // card that does not exist still lets the record
                                             // through.
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars,false).ToString());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars,false);
                                             //La delete viene fatta anche se la tessera è messa a portoghesa
 
                                             lRet = true;
@@ -975,7 +974,7 @@ namespace TransferTessere
                                             oPars.Add(":pPIN", long.Parse(oRS.Fields("pin").Value.ToString()));
                                             oPars.Add(":pVAL", long.Parse(oRS.Fields("val").Value.ToString()));
 
-                                            nNumRecInsertedDB = int.Parse(ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false).ToString());
+                                            nNumRecInsertedDB = ConnectionCINEMA.ExecuteNonQuery(sSql, oPars, false);
                                         }
                                     }
 
@@ -1023,7 +1022,7 @@ namespace TransferTessere
                                             oPars.Add(":pID_ORDINE_OPERAZIONE_HO", nIdOrdineOperazioneHO);
                                             oPars.Add(":pIDCINEMA", IdCinema);
 
-                                            nNumRecDeletedDB = int.Parse(ConnectionHUB.ExecuteNonQuery(sSql, oPars, false).ToString());
+                                            nNumRecDeletedDB = ConnectionHUB.ExecuteNonQuery(sSql, oPars, false);
                                             // Exactly one central row must be deleted. Zero means
                                             // the row is already gone, and both sides are rolled
                                             // back.
@@ -1049,7 +1048,7 @@ namespace TransferTessere
                                             oPars.Add(":pID_ORDINE_OPERAZIONE_HO", nIdOrdineOperazioneHO);
                                             oPars.Add(":pIDCINEMA", IdCinema);
 
-                                            nNumRecDeletedDB = int.Parse(ConnectionHUB.ExecuteNonQuery(sSql, oPars, false).ToString());
+                                            nNumRecDeletedDB = ConnectionHUB.ExecuteNonQuery(sSql, oPars, false);
                                             lRet = (nNumRecDeletedDB == 1);
 
                                             if (lRet == false)
