@@ -65,7 +65,7 @@ namespace TransferMonitor
             {
                 // Set true once either configuration file is found; the file is read only in that
                 // case.
-                bool lConfigError = false;
+                bool lConfigFound = false;
 
                 lFirstTime = false;
                 // Stays disabled until the first service timer tick re-enables it.
@@ -80,18 +80,18 @@ namespace TransferMonitor
                     this.cFileConfig = fileInfo.Directory + "\\TransferCinemaToHub.ini";
                     this.lIsHub = false;
 
-                    lConfigError = true;
+                    lConfigFound = true;
                 }
                 else if (File.Exists(fileInfo.Directory + "\\TransferHubToCinema.ini") == true)
                 {
                     this.cFileConfig = fileInfo.Directory + "\\TransferHubToCinema.ini";
                     this.lIsHub = true;
 
-                    lConfigError = true;
+                    lConfigFound = true;
                 }
 
                 // Lettura file di configurazione
-                if (lConfigError == true)
+                if (lConfigFound == true)
                 {
                     string[] Content = File.ReadAllLines(this.cFileConfig);
                     string cValue = "";
@@ -331,7 +331,6 @@ namespace TransferMonitor
                 try
                 {
                     this.oService.Refresh();
-                    ServiceControllerStatus oStatus = this.oService.Status;
 
                     // Image 2 is the shutdown icon and image 3 the power icon in imageList.
                     // Pending states leave text and image unchanged.
@@ -416,9 +415,7 @@ namespace TransferMonitor
             }
 
             DataGridViewTextBoxColumn column;
-            // The cast through object compiles for any IRecordSet and succeeds at run time only if
-            // the record set is a DataTable.
-            foreach (DataColumn oColumn in ((DataTable)(object)oRS).Columns)
+            foreach (DataColumn oColumn in ((DataTable)oRS).Columns)
             {
                 column = new DataGridViewTextBoxColumn();
                 column.DataPropertyName = oColumn.ColumnName;
@@ -459,8 +456,6 @@ namespace TransferMonitor
             int index = 0;
             foreach (object column in this.dgvStatistics.Columns)
             {
-                DataGridViewTextBoxColumn c = (DataGridViewTextBoxColumn)column;
-
                 DataGridViewTextBoxCell newCell = new DataGridViewTextBoxCell();
                 newCell.Value = oRow[index];
 
@@ -844,13 +839,12 @@ namespace TransferMonitor
                                 decimal totaleTrasmissioni = totaleDaElaborare - totaleDaElaborareNow;
 
                                 // Aggiungo totale trasmissioni
-                                decimal tot = totaleDaElaborare - totaleDaElaborareNow;
                                 // Example: 1200 at the start and 900 now append "1200 -> 900
                                 // (300)".
-                                cTime += " -> " + totaleDaElaborareNow.ToString() + " (" + tot.ToString() + ")";
+                                cTime += " -> " + totaleDaElaborareNow.ToString() + " (" + totaleTrasmissioni.ToString() + ")";
 
                                 // Calcolo trasmissioni trasmissioni per secondo
-                                decimal totalTime = decimal.Parse((end - start).TotalSeconds.ToString());
+                                decimal totalTime = (decimal)(end - start).TotalSeconds;
                                 decimal trasmissioniPerSec = 0;
                                 decimal secondiRimanenti = 0;
                                 decimal hour = 0;
@@ -868,7 +862,7 @@ namespace TransferMonitor
                                     secondiRimanenti = totaleDaElaborareNow / trasmissioniPerSec;
                                     // 900 remaining at 5 per sec is 180 s, so the finish time is
                                     // this reading plus three minutes.
-                                    end = end.AddSeconds(double.Parse(secondiRimanenti.ToString()));
+                                    end = end.AddSeconds((double)secondiRimanenti);
 
 
                                     // Mostro formattato in base alla quantità
@@ -876,7 +870,7 @@ namespace TransferMonitor
                                     {
                                         // Example: 4000 s gives 1 ore, then the remaining 400 s
                                         // give 6 min. and 40 sec.
-                                        hour = decimal.Parse(Math.Truncate((secondiRimanenti / 3600)).ToString());
+                                        hour = Math.Truncate(secondiRimanenti / 3600);
                                         secondiRimanenti = secondiRimanenti - (hour * 3600);
 
                                         cTime += " " + hour.ToString() + " ore";
@@ -884,13 +878,13 @@ namespace TransferMonitor
 
                                     if (secondiRimanenti >= 60)
                                     {
-                                        minute = decimal.Parse(Math.Truncate((secondiRimanenti / 60)).ToString());
+                                        minute = Math.Truncate(secondiRimanenti / 60);
                                         secondiRimanenti = secondiRimanenti - (minute * 60);
 
                                         cTime += " " + minute.ToString() + " min.";
                                     }
 
-                                    secondiRimanenti = decimal.Parse(Math.Round((secondiRimanenti), 0).ToString()); 
+                                    secondiRimanenti = Math.Round(secondiRimanenti, 0); 
                                     cTime += " " + secondiRimanenti.ToString() + " sec.";
 
                                     cTime += " termine " + end.ToShortDateString() + " " + end.ToLongTimeString();
