@@ -49,10 +49,10 @@ namespace WServiceTransferHubToCinema
 			try
 			{
 				clsLogger.Debug("WServiceTransferHubToCinema Costruttore Cartella attuale " + Directory.GetCurrentDirectory() + " recupero cartella applicazione:");
-				System.Reflection.Assembly oCurrentDir = Assembly.GetEntryAssembly();
+				System.Reflection.Assembly oEntryAssembly = Assembly.GetEntryAssembly();
 				// Cuts the file name from the full path, keeping the folder: C:\Svc\App.exe gives
 				// C:\Svc\.
-				string cPath = oCurrentDir.Location.Replace(oCurrentDir.ManifestModule.Name, "");
+				string cPath = oEntryAssembly.Location.Replace(oEntryAssembly.ManifestModule.Name, "");
 				clsLogger.Debug("WServiceTransferHubToCinema Costruttore cPath = " + cPath);
 				// Makes relative paths resolve against the executable's folder instead of the
 				// directory services start in.
