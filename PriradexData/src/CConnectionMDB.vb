@@ -166,7 +166,6 @@ Public Class CConnectionMDB
     ''' </summary>
     Public Overridable Overloads Function ExecuteQuery(ByVal SqlQuery As String) As DataTable Implements IConnection.ExecuteQuery
         Dim oDa As OleDbDataAdapter
-        Dim oDs As DataSet = New DataSet
         Dim oDt As CRecordSetMDB = New CRecordSetMDB
 
         Try

@@ -103,7 +103,6 @@ Public Class XMLConnection
     End Function
 
     Public Function ExecuteQuery(ByVal SqlQuery As String) As DataTable Implements Priradex.Data.IConnection.ExecuteQuery
-        Dim dsResult As New DataSet
         Return Nothing
 
     End Function
@@ -227,7 +226,7 @@ Public Class XMLConnection
 
     End Function
 
-    Public Function ExecuteNonQuery1(SqlQuery As String, Parameters As clsParameters, Optional Commit As Boolean = False) As Integer Implements IConnection.ExecuteNonQuery
+    Public Function ExecuteNonQuery(SqlQuery As String, Parameters As clsParameters, Optional Commit As Boolean = False) As Integer Implements IConnection.ExecuteNonQuery
         'Do an ExecuteNonQuery with parameters
     End Function
 

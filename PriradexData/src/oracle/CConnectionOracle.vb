@@ -79,7 +79,7 @@ Public Class CConnectionOracle
         End Set
     End Property
     ''' <summary>
-    ''' Returns the underlying OracleConnection typed as Object. SaveStream casts it back.
+    ''' Returns the underlying OracleConnection typed as Object.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Overridable Function Conn() As Object Implements IConnection.Conn
         Return (oConnection)
@@ -143,7 +143,6 @@ Public Class CConnectionOracle
     ''' open, this overload sends no commit of its own.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Function ExecuteNonQuery(ByVal SqlQuery As String, Optional ByVal Commit As Boolean = False) As Integer Implements IConnection.ExecuteNonQuery
-        Dim bRollBackPerformed As Boolean = False
         Dim oCommand As OracleClient.OracleCommand
         Dim nRows As Integer = 0
         Try
@@ -180,7 +179,6 @@ Public Class CConnectionOracle
     ''' :X_Param_To_Return".
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Function ExecuteNonQuery(ByVal SqlQuery As String, ByVal cFieldReturn As String, Optional ByVal Commit As Boolean = False) As Decimal Implements IConnection.ExecuteNonQuery
-        Dim bRollBackPerformed As Boolean = False
         Dim oCommand As OracleClient.OracleCommand
         ' Starts at 0 and is widened to the Decimal return type.
         Dim nReturned As Double = Nothing
@@ -230,7 +228,6 @@ Public Class CConnectionOracle
     ''' parameter. No caller parameter may be named X_Param_To_Return.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Function ExecuteNonQuery(ByVal SqlQuery As String, ByVal cFieldReturn As String, ByVal Parameters As clsParameters, Optional ByVal Commit As Boolean = False) As Decimal Implements IConnection.ExecuteNonQuery
-        Dim bRollBackPerformed As Boolean = False
         Dim oCommand As OracleClient.OracleCommand
         Dim nReturned As Double = Nothing
         Dim lCommit As Boolean = True
@@ -276,7 +273,6 @@ Public Class CConnectionOracle
     ''' Row-count variant with input parameters. It commits the same way as the first overload.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Function ExecuteNonQuery(ByVal SqlQuery As String, ByVal Parameters As clsParameters, Optional ByVal Commit As Boolean = False) As Integer Implements IConnection.ExecuteNonQuery
-        Dim bRollBackPerformed As Boolean = False
         Dim oCommand As OracleClient.OracleCommand
         Dim nRows As Integer = 0
         Try
@@ -314,7 +310,6 @@ Public Class CConnectionOracle
     ''' is still returned, with EOF True.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()> Public Overridable Function ExecuteQuery(ByVal SqlQuery As String) As DataTable Implements IConnection.ExecuteQuery
-        Dim oDataSet As System.Data.DataSet = New System.Data.DataSet()
         Dim oCommand As OracleClient.OracleCommand
         Dim oRecordSet As New CRecordSetOracle
         Dim oAdap As OracleClient.OracleDataAdapter
@@ -344,7 +339,6 @@ Public Class CConnectionOracle
         End Try
     End Function
     <System.Diagnostics.DebuggerStepThrough()> Public Function ExecuteQuery(ByVal SqlQuery As String, ByVal Parameters As clsParameters) As System.Data.DataTable Implements IConnection.ExecuteQuery
-        Dim oDataSet As System.Data.DataSet = New System.Data.DataSet
         Dim oRecordSet As New CRecordSetOracle
         Dim oAdap As OracleClient.OracleDataAdapter
         Try
@@ -514,7 +508,7 @@ Public Class CConnectionOracle
             If oTransaction Is Nothing Then Me.ExecuteNonQuery("COMMIT")
 
             cQuery = "select " & cFieldBlob & " from " & cTable & " where " + cWhere + " for update"
-            oCommand = New OracleClient.OracleCommand(cQuery, CType(Conn, OracleClient.OracleConnection))
+            oCommand = New OracleClient.OracleCommand(cQuery, oConnection)
             If LogAllRequests Then
                 clsDatabaseLogger.WriteRequest(Me, " cQuery (2) " & cQuery)
             End If

@@ -9,7 +9,7 @@ Namespace oracle
 
     Overridable Property Value() As Object Implements IFieldParameter.Value
         Get
-            Return CType(oParameter.Value, Object)
+            Return oParameter.Value
         End Get
         Set(ByVal Value As Object)
             oParameter.Value = Value
